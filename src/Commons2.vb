@@ -491,8 +491,9 @@ Public Class Commons2
         Next
 
         wildcardfordeepX = wildcardfordeepX.ToUpper
-        ' Wildcards are separated by ';' and matched with Like against the effective name; an
-        ' empty string means no nested reference is exploded further.
+        ' Wildcards are separated by ';' and matched with Like against the effective name, both
+        ' uppercased so the match ignores case; an empty string means no nested reference is
+        ' exploded further.
         Dim arwildcard() As String = wildcardfordeepX.Split(";"c)
 
         ' For Each leaves entid holding the last entity already in the owner space, so every
@@ -542,7 +543,7 @@ Public Class Commons2
                             listexplode.Add(entid)
                         Else
                             Dim x5 As New AcadBlockReference(iblockref, mDwg)
-                            Dim effName As String = x5.EffectiveName
+                            Dim effName As String = x5.EffectiveName.ToUpper
                             Dim explodeThis As Boolean = False
                             For Each wildcard As String In arwildcard
                                 If effName Like wildcard Then
