@@ -24,7 +24,9 @@ Module Drawings
     End Function
 
     Function Open(Of T As DBObject)(data As Database, id As ObjectId) As T
-        Return CType(data.TransactionManager.StartTransaction().GetObject(id, 0), T)
+        Using transaction As Transaction = data.TransactionManager.StartTransaction()
+            Return CType(transaction.GetObject(id, 0), T)
+        End Using
     End Function
 
     Function Contents(data As Database, id As ObjectId) As List(Of DBObject)
