@@ -230,12 +230,6 @@ Namespace Teigha.DatabaseServices
         Public Overrides Sub TransformBy(transform As Matrix3d)
             Vertices = Vertices.Select(Function(v) New Point3d(v.X, v.Y, 0).TransformBy(transform)).Select(Function(p) New Point2d(p.X, p.Y)).ToList()
         End Sub
-
-        Friend Overrides ReadOnly Property DxfName As String
-            Get
-                Return "LWPOLYLINE"
-            End Get
-        End Property
     End Class
 
     Public Class Hatch
@@ -270,12 +264,6 @@ Namespace Teigha.DatabaseServices
         Inherits DBText
 
         Public Property Constant As Boolean
-
-        Friend Overrides ReadOnly Property DxfName As String
-            Get
-                Return "ATTDEF"
-            End Get
-        End Property
     End Class
 
     Public Class AttributeReference
@@ -307,12 +295,6 @@ Namespace Teigha.DatabaseServices
         Public Sub ConvertFieldToText()
             TextString = FieldCode.Replace(TextString, "####")
         End Sub
-
-        Friend Overrides ReadOnly Property DxfName As String
-            Get
-                Return "ATTRIB"
-            End Get
-        End Property
     End Class
 
     Public Class AttributeCollection
@@ -654,6 +636,7 @@ Namespace Teigha.DatabaseServices
             Return id.Target
         End Function
 
+        ''' <summary>Objects are taken into the transaction when they are added to an owner.</summary>
         Public Sub AddNewlyCreatedDBObject(obj As DBObject, add As Boolean)
         End Sub
 

@@ -19,8 +19,8 @@ Namespace Bricscad.EditorInput
         ''' <summary>Maps UCS points to world ones.</summary>
         Public Property CurrentUserCoordinateSystem As Matrix3d = Matrix3d.Identity
 
-        Public Sub WriteMessage(message As String, ParamArray parameter As Object())
-            Console.Write(message, parameter)
+        Public Sub WriteMessage(message As String)
+            Console.Write(message)
         End Sub
 
         ''' <summary>Reads "x,y" or "x,y,z"; an empty line is None, the end of input Cancel.</summary>
