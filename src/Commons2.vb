@@ -248,6 +248,10 @@ Public Class Commons2
         Dim strvalue As Object
         Dim i As Integer
         If Not arVarName Is Nothing Then
+            ' Restores run newest first, so a variable set twice ends at the value it had before
+            ' the first SetVar.
+            arVarName.Reverse()
+            arValue.Reverse()
             For Each strname In arVarName
                 Try
                     strvalue = arValue(i)
@@ -346,18 +350,19 @@ Public Class Commons2
                         btr = TR6.GetObject(newView, OpenMode.ForWrite)
                         btr.Units = db.Insunits
                         If db.AnnotativeDwg Then
-                            btr.Annotative = AnnotativeStates.False
-                        Else : btr.Annotative = AnnotativeStates.True
+                            btr.Annotative = AnnotativeStates.True
+                        Else : btr.Annotative = AnnotativeStates.False
                         End If
 
                         If UpdateAllBlockReferences Then Commons2.UpdateAllBlockReferences(DestinationData, newView)
 
                     Catch ex As Exception
                         Throw New Exception(LocalizedStrings.CannotImportBlockError() & ex.Message)
+                    Finally
+                        ' The definition is copied into the destination by Insert, so the temporary
+                        ' database from Wblock is disposed here, also when the import fails.
+                        If Not db Is Nothing Then db.Dispose()
                     End Try
-                    ' The definition is copied into the destination by Insert, so the temporary
-                    ' database from Wblock is disposed here.
-                    If Not db Is Nothing Then db.Dispose()
                 End Using
                 TR6.Commit()
                 Return newView
@@ -392,6 +397,10 @@ Public Class Commons2
                     Throw New Exception(LocalizedStrings.FileNotFoundError() & BlockDwgPath)
                 End If
 
+                ' Throws for a file name that is not a valid block name, before the file is opened
+                ' or locked.
+                SymbolUtilityServices.ValidateSymbolName(BlocksName, False)
+
                 Dim oldlock As Bricscad.ApplicationServices.DocumentLock = Nothing
                 Try
                     db = Commons1.OpenDwgAsHiddenDatabase(BlockDwgPath, mydoc)
@@ -402,10 +411,6 @@ Public Class Commons2
                 If Not mydoc Is Nothing Then
                     oldlock = mydoc.LockDocument
                 End If
-
-                ' Throws for a file name that is not a valid block name, before anything is
-                ' inserted.
-                SymbolUtilityServices.ValidateSymbolName(BlocksName, False)
 
                 Dim tr2 As Transaction = db.TransactionManager.StartTransaction
                 Using tr2
@@ -423,7 +428,9 @@ Public Class Commons2
                                 newblockname = BlocksName & LocalizedStrings.NumberSeparator() & num.ToString
                             Loop Until bid.Has(newblockname) = False
                             objbtr.Name = newblockname
-                        Else : Throw New Exception(LocalizedStrings.DuplicateBlockNameError() & BlocksName)
+                        Else
+                            If mydoc Is Nothing Then db.Dispose() Else oldlock.Dispose()
+                            Throw New Exception(LocalizedStrings.DuplicateBlockNameError() & BlocksName)
                         End If
 
                     End If
@@ -432,14 +439,14 @@ Public Class Commons2
                         Dim btr9 As BlockTableRecord = TR1.GetObject(btr1, OpenMode.ForWrite)
                         btr9.Units = db.Insunits
                         If db.AnnotativeDwg Then
-                            btr9.Annotative = AnnotativeStates.False
-                        Else : btr9.Annotative = AnnotativeStates.True
+                            btr9.Annotative = AnnotativeStates.True
+                        Else : btr9.Annotative = AnnotativeStates.False
                         End If
                         Exit Try
                     Catch ex As Teigha.Runtime.Exception
-                        ' The source database is disposed before the throw; TR1 is then disposed
-                        ' uncommitted.
-                        db.Dispose()
+                        ' The source database, or for a document only its lock, is released before
+                        ' the throw; TR1 is then disposed uncommitted.
+                        If mydoc Is Nothing Then db.Dispose() Else oldlock.Dispose()
                         Throw New Exception(LocalizedStrings.CannotInsertBlockError() & BlocksName)
                     End Try
                 End Using

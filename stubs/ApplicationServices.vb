@@ -58,16 +58,25 @@ Namespace Bricscad.ApplicationServices
         Public ReadOnly Property Name As String
         Public ReadOnly Property Database As Database
         Public ReadOnly Property Editor As EditorInput.Editor
+        ''' <summary>How many locks are held and not yet disposed.</summary>
+        Friend Property Locks As Integer
 
         Public Function LockDocument() As DocumentLock
-            Return New DocumentLock
+            Locks += 1
+            Return New DocumentLock(Me)
         End Function
     End Class
 
     Public Class DocumentLock
         Implements IDisposable
+        Private ReadOnly document As Document
+
+        Friend Sub New(document As Document)
+            Me.document = document
+        End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
+            document.Locks -= 1
         End Sub
     End Class
 End Namespace

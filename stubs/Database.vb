@@ -105,15 +105,20 @@ Namespace Teigha.DatabaseServices
             Next
         End Sub
 
-        ''' <summary>A new drawing whose model space holds copies of the block's entities.</summary>
+        ''' <summary>A new drawing whose model space holds copies of the block's entities, annotative as the block is.</summary>
         Public Function Wblock(blockId As ObjectId) As Database
             Dim res As New Database(True, True)
+            res.AnnotativeDwg = CType(blockId.Target, BlockTableRecord).Annotative = AnnotativeStates.True
             res.Fill(res.ModelSpace, CType(blockId.Target, BlockTableRecord))
             Return res
         End Function
 
-        ''' <summary>Copies the source's model space into the block blockName, new or emptied and refilled.</summary>
+        ''' <summary>
+        ''' Copies the source's model space into the block blockName, new or emptied and refilled. Throws
+        ''' eSelfReference when the copy would hold a reference to blockName itself, through any depth.
+        ''' </summary>
         Public Function Insert(blockName As String, dataBase As Database, preserveSourceDatabase As Boolean) As ObjectId
+            If Reaches(dataBase.ModelSpace, blockName) Then Throw New Teigha.Runtime.Exception("eSelfReference: " & blockName)
             Dim record As BlockTableRecord = Blocks.Find(blockName)
             If record Is Nothing Then
                 record = New BlockTableRecord With {.Name = blockName}
@@ -125,8 +130,17 @@ Namespace Teigha.DatabaseServices
             Return record.ObjectId
         End Function
 
+        ''' <summary>Whether a reference in source leads to the block name, using this drawing's blocks where they exist.</summary>
+        Private Function Reaches(source As BlockTableRecord, name As String) As Boolean
+            For Each reference As BlockReference In source.Live.OfType(Of BlockReference)()
+                Dim used As BlockTableRecord = CType(reference.BlockTableRecord.Target, BlockTableRecord)
+                If used.Name = name OrElse Reaches(If(Blocks.Find(used.Name), used), name) Then Return True
+            Next
+            Return False
+        End Function
+
         ''' <summary>
-        ''' Reads a drawing's DXF text: $INSUNITS from HEADER, BLOCK to ENDBLK from BLOCKS, and LINE,
+        ''' Reads a drawing's DXF text: $INSUNITS and $ANNOTATIVEDWG from HEADER, BLOCK to ENDBLK from BLOCKS, and LINE,
         ''' INSERT and ATTDEF in a block or in ENTITIES (model space). Anything else is passed over.
         ''' </summary>
         Public Sub ReadDwgFile(fileName As String, fileSharing As IO.FileShare, allowCPConversion As Boolean, password As String)
@@ -156,6 +170,8 @@ Namespace Teigha.DatabaseServices
                         variable = value
                     ElseIf variable = "$INSUNITS" AndAlso code = 70 Then
                         Insunits = CType(Integer.Parse(value, CultureInfo.InvariantCulture), UnitsValue)
+                    ElseIf variable = "$ANNOTATIVEDWG" AndAlso code = 70 Then
+                        AnnotativeDwg = value = "1"
                     Else
                         data(code) = value
                     End If

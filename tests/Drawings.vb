@@ -70,8 +70,8 @@ Module DxfFiles
         Return Pairs(0, "INSERT", 2, name, 10, x, 20, 0)
     End Function
 
-    Function WriteDxf(fileName As String, units As Integer, blocks As Dictionary(Of String, String), entities As String) As String
-        Dim text As String = Pairs(0, "SECTION", 2, "HEADER", 9, "$INSUNITS", 70, units, 0, "ENDSEC", 0, "SECTION", 2, "BLOCKS")
+    Function WriteDxf(fileName As String, units As Integer, blocks As Dictionary(Of String, String), entities As String, Optional annotative As Integer = 0) As String
+        Dim text As String = Pairs(0, "SECTION", 2, "HEADER", 9, "$INSUNITS", 70, units, 9, "$ANNOTATIVEDWG", 70, annotative, 0, "ENDSEC", 0, "SECTION", 2, "BLOCKS")
         For Each block As KeyValuePair(Of String, String) In blocks
             text &= Pairs(0, "BLOCK", 2, block.Key) & block.Value & Pairs(0, "ENDBLK")
         Next

@@ -10,9 +10,10 @@ Public Class ImportInsertTests
     Sub ImportBlock_CopiesABlockBetweenDrawings()
         Dim source As AcadDrawing = NewDrawing()
         Dim door As BlockTableRecord = AddBlock(source, "Door", New Line(New Point3d(0, 0, 0), New Point3d(1, 0, 0)))
+        door.Annotative = AnnotativeStates.True
         Dim target As AcadDrawing = NewDrawing()
         Dim id As ObjectId = Commons2.ImportBlock("Door", source.Database, target.Database, True)
-        Assert.Equal("Door", Open(Of BlockTableRecord)(target.Database, id).Name)
+        Assert.Equal(("Door", AnnotativeStates.True), (Open(Of BlockTableRecord)(target.Database, id).Name, Open(Of BlockTableRecord)(target.Database, id).Annotative))
         Dim frame As BlockTableRecord = AddBlock(target, "Frame")
         AddReference(target, frame, Open(Of BlockTableRecord)(target.Database, id), New Point3d(0, 0, 0))
         door.AppendEntity(New Hatch())
@@ -26,11 +27,11 @@ Public Class ImportInsertTests
 
     <Fact>
     Sub ImportBlock_MakesAFileABlockNamedAfterIt()
-        Dim path As String = WriteDxf("Door.dxf", 4, New Dictionary(Of String, String) From {{"Knob", LineDxf(0)}}, LineDxf(0) & InsertDxf("Knob", 5))
+        Dim path As String = WriteDxf("Door.dxf", 4, New Dictionary(Of String, String) From {{"Knob", LineDxf(0)}}, LineDxf(0) & InsertDxf("Knob", 5), 1)
         Dim target As Database = NewDrawing().Database
         Dim id As ObjectId = Commons2.ImportBlock(path, target, False, True)
         Dim door As BlockTableRecord = Open(Of BlockTableRecord)(target, id)
-        Assert.Equal(("Door", UnitsValue.Millimeters), (door.Name, door.Units))
+        Assert.Equal(("Door", UnitsValue.Millimeters, AnnotativeStates.True), (door.Name, door.Units, door.Annotative))
         Assert.Equal("Knob", CType(Contents(target, id)(1), BlockReference).Name)
         IO.File.Delete(path)
         Assert.True(id = Commons2.ImportBlock(path, target, True, False, False))
@@ -39,29 +40,38 @@ Public Class ImportInsertTests
         IO.File.WriteAllText(bad, "not a drawing")
         Assert.Equal(LocalizedStrings.CannotOpenFileError & bad & LocalizedStrings.CannotOpenFileHint, Assert.ThrowsAny(Of Exception)(Function() Commons2.ImportBlock(bad, target, False, False, False)).Message)
         Dim badName As String = WriteDxf("Do=or.dxf", 0, New Dictionary(Of String, String), LineDxf(0))
+        Dim document As Document = Application.DocumentManager.Open(badName)
         Assert.Throws(Of Teigha.Runtime.Exception)(Function() Commons2.ImportBlock(badName, target, False, False, False))
+        Assert.Equal(0, document.Locks)
     End Sub
 
     <Fact>
     Sub ImportBlock_RenamesTheFilesOwnBlockOfTheSameName()
-        Dim blocks As New Dictionary(Of String, String) From {{"Door", LineDxf(0)}, {"Door_2", LineDxf(1)}}
-        Dim path As String = WriteDxf("Door.dxf", 0, blocks, InsertDxf("Door", 0))
+        Dim blocks As New Dictionary(Of String, String) From {{"Gate", LineDxf(0)}, {"Gate_2", LineDxf(1)}}
+        Dim path As String = WriteDxf("Gate.dxf", 0, blocks, InsertDxf("Gate", 0))
+        Dim document As Document = Application.DocumentManager.Open(path)
         Dim target As Database = NewDrawing().Database
         Assert.StartsWith(LocalizedStrings.DuplicateBlockNameError, Assert.ThrowsAny(Of Exception)(Function() Commons2.ImportBlock(path, target, False, False, False)).Message)
+        Assert.Equal(0, document.Locks)
         Dim id As ObjectId = Commons2.ImportBlock(path, target, False, False, True)
-        Assert.Equal("Door_3", CType(Contents(target, id).Single(), BlockReference).Name)
+        Assert.Equal("Gate_3", CType(Contents(target, id).Single(), BlockReference).Name)
     End Sub
 
     <Fact>
     Sub ImportBlock_ReadsAFileOpenAsADocumentFromThatDocument()
-        Dim path As String = WriteDxf("Shelf.dxf", 0, New Dictionary(Of String, String), LineDxf(0))
+        Dim path As String = WriteDxf("Shelf.dxf", 0, New Dictionary(Of String, String) From {{"Frame", ""}}, InsertDxf("Frame", 0))
         Dim document As Document = Application.DocumentManager.Open(path)
         Using transaction As Transaction = document.Database.TransactionManager.StartTransaction()
             CType(transaction.GetObject(document.Database.CurrentSpaceId, 0), BlockTableRecord).AppendEntity(New Hatch())
             transaction.Commit()
         End Using
-        Dim target As Database = NewDrawing().Database
-        Assert.Equal(2, Contents(target, Commons2.ImportBlock(path, target, False, False, False)).Count)
+        Dim target As AcadDrawing = NewDrawing()
+        Dim shelf As ObjectId = Commons2.ImportBlock(path, target.Database, False, False, False)
+        Assert.Equal(2, Contents(target.Database, shelf).Count)
+        ' The target's Frame now holds Shelf, so Shelf can't be redefined to hold Frame.
+        AddReference(target, Open(Of BlockTableRecord)(target.Database, target.Blocks(0)("Frame")), Open(Of BlockTableRecord)(target.Database, shelf), New Point3d(0, 0, 0))
+        Assert.Equal(LocalizedStrings.CannotInsertBlockError & "Shelf", Assert.ThrowsAny(Of Exception)(Function() Commons2.ImportBlock(path, target.Database, False, False, False)).Message)
+        Assert.Equal(0, document.Locks)
         document.Database.TransactionManager.StartTransaction().Dispose()
     End Sub
 
