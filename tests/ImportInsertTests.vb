@@ -13,9 +13,10 @@ Public Class ImportInsertTests
         door.Annotative = AnnotativeStates.True
         Dim target As AcadDrawing = NewDrawing()
         Dim id As ObjectId = Commons2.ImportBlock("Door", source.Database, target.Database, True)
-        Assert.Equal(("Door", AnnotativeStates.True), (Open(Of BlockTableRecord)(target.Database, id).Name, Open(Of BlockTableRecord)(target.Database, id).Annotative))
+        Dim imported As BlockTableRecord = Open(Of BlockTableRecord)(target.Database, id)
+        Assert.Equal(("Door", AnnotativeStates.True), (imported.Name, imported.Annotative))
         Dim frame As BlockTableRecord = AddBlock(target, "Frame")
-        AddReference(target, frame, Open(Of BlockTableRecord)(target.Database, id), New Point3d(0, 0, 0))
+        AddReference(target, frame, imported, New Point3d(0, 0, 0))
         door.AppendEntity(New Hatch())
         Assert.True(id = Commons2.ImportBlock("Door", source.Database, target.Database, True))
         Assert.Single(Contents(target.Database, id))
