@@ -104,14 +104,14 @@ Public Class Commons2
             Dim dat As New ResultBuffer
             Dim res As String = Nothing
             If Not setnewpath Is Nothing Then
-                dat.Add(New TypedValue(1, setnewpath))
+                dat.Add(New TypedValue(DxfCode.Text, setnewpath))
             End If
             If Not xres.Data Is Nothing Then
-                ' When writing, the old text entries (code 1) are dropped, the new path goes
+                ' When writing, the old text entries are dropped, the new path goes
                 ' first, and all other entries keep their order. res is the first stored text when
                 ' reading, but the last one when writing, since the loop does not exit.
                 For Each i As TypedValue In xres.Data
-                    If i.TypeCode = 1 Then
+                    If i.TypeCode = DxfCode.Text Then
                         res = i.Value.ToString
                         If setnewpath Is Nothing Then Exit For
                     Else
