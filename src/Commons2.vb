@@ -329,32 +329,32 @@ Public Class Commons2
     Public Shared Function ImportBlock(ByVal BlockName As String, SourceData As Teigha.DatabaseServices.Database, DestinationData As Teigha.DatabaseServices.Database, NoOverride As Boolean, Optional UpdateAllBlockReferences As Boolean = False) As ObjectId
         If Not _isActivated Then Return Nothing
 
-        Using TR6 As Transaction = Commons1.NewTrans(DestinationData)
-            Dim bTable As BlockTable = New AcadDrawing(DestinationData, TR6).Blocks(OpenMode.ForRead)
+        Using destTrans As Transaction = Commons1.NewTrans(DestinationData)
+            Dim bTable As BlockTable = New AcadDrawing(DestinationData, destTrans).Blocks(OpenMode.ForRead)
 
             ' An existing block with NoOverride returns its id without reading the source.
             If bTable.Has(BlockName) = True And NoOverride = True Then
                 Return bTable(BlockName)
             Else
                 Dim db As Database = Nothing
-                Dim newView As ObjectId = Nothing
+                Dim newBlockId As ObjectId = Nothing
 
-                Using TR5 As Transaction = Commons1.NewTrans(SourceData)
-                    Dim btsource As BlockTable = CType(TR5.GetObject(SourceData.BlockTableId, OpenMode.ForRead), BlockTable)
+                Using sourceTrans As Transaction = Commons1.NewTrans(SourceData)
+                    Dim btsource As BlockTable = CType(sourceTrans.GetObject(SourceData.BlockTableId, OpenMode.ForRead), BlockTable)
                     Try
                         Dim oid As ObjectId = btsource(BlockName)
                         db = SourceData.Wblock(oid)
-                        Dim btr As BlockTableRecord = TR5.GetObject(oid, OpenMode.ForWrite)
+                        Dim btr As BlockTableRecord = sourceTrans.GetObject(oid, OpenMode.ForWrite)
                         db.Insunits = btr.Units
-                        newView = DestinationData.Insert(BlockName, db, True)
-                        btr = TR6.GetObject(newView, OpenMode.ForWrite)
+                        newBlockId = DestinationData.Insert(BlockName, db, True)
+                        btr = destTrans.GetObject(newBlockId, OpenMode.ForWrite)
                         btr.Units = db.Insunits
                         If db.AnnotativeDwg Then
                             btr.Annotative = AnnotativeStates.True
                         Else : btr.Annotative = AnnotativeStates.False
                         End If
 
-                        If UpdateAllBlockReferences Then Commons2.UpdateAllBlockReferences(DestinationData, newView)
+                        If UpdateAllBlockReferences Then Commons2.UpdateAllBlockReferences(DestinationData, newBlockId)
 
                     Catch ex As Exception
                         Throw New Exception(LocalizedStrings.CannotImportBlockError() & ex.Message)
@@ -364,8 +364,8 @@ Public Class Commons2
                         If Not db Is Nothing Then db.Dispose()
                     End Try
                 End Using
-                TR6.Commit()
-                Return newView
+                destTrans.Commit()
+                Return newBlockId
             End If
         End Using
     End Function
@@ -377,10 +377,10 @@ Public Class Commons2
     Public Shared Function ImportBlock(ByVal BlockDwgPath As String, DestData As Teigha.DatabaseServices.Database, NoOverride As Boolean, Optional UpdateAllBlockReferences As Boolean = False, Optional ByVal RenameIfDwgHasBlockOfSimilarName As Boolean = False) As ObjectId
         If Not _isActivated Then Return Nothing
 
-        Dim btr1 As ObjectId
-        Dim TR1 As Transaction = Commons1.NewTrans(DestData)
-        Dim adw As New AcadDrawing(DestData, TR1)
-        Using TR1
+        Dim blockId As ObjectId
+        Dim destTrans As Transaction = Commons1.NewTrans(DestData)
+        Dim adw As New AcadDrawing(DestData, destTrans)
+        Using destTrans
             ' The block name is the file name without extension, for example "Door.dwg" gives
             ' "Door".
             Dim BlocksName As String = System.IO.Path.GetFileNameWithoutExtension(BlockDwgPath)
@@ -388,7 +388,7 @@ Public Class Commons2
             Dim db As Database = Nothing
             If btb.Has(BlocksName) = False Or NoOverride = False Then
                 If btb.Has(BlocksName) = True Then
-                    btr1 = btb(BlocksName)
+                    blockId = btb(BlocksName)
                 End If
 
                 Dim mydoc As Bricscad.ApplicationServices.Document = Nothing
@@ -412,21 +412,21 @@ Public Class Commons2
                     oldlock = mydoc.LockDocument
                 End If
 
-                Dim tr2 As Transaction = db.TransactionManager.StartTransaction
-                Using tr2
-                    Dim bid As BlockTable = tr2.GetObject(db.BlockTableId, OpenMode.ForRead)
-                    If bid.Has(BlocksName) Then
+                Dim sourceTrans As Transaction = db.TransactionManager.StartTransaction
+                Using sourceTrans
+                    Dim sourceBlocks As BlockTable = sourceTrans.GetObject(db.BlockTableId, OpenMode.ForRead)
+                    If sourceBlocks.Has(BlocksName) Then
                         If RenameIfDwgHasBlockOfSimilarName Then
                             Dim num As Integer = 1
-                            Dim blocknameid As ObjectId = bid(BlocksName)
-                            Dim objbtr As BlockTableRecord = tr2.GetObject(blocknameid, OpenMode.ForWrite)
+                            Dim blocknameid As ObjectId = sourceBlocks(BlocksName)
+                            Dim objbtr As BlockTableRecord = sourceTrans.GetObject(blocknameid, OpenMode.ForWrite)
                             Dim newblockname As String
                             ' Numbering starts at 2. For example, if Door and Door plus separator
                             ' plus 2 exist, the source block becomes Door plus separator plus 3.
                             Do
                                 num = num + 1
                                 newblockname = BlocksName & LocalizedStrings.NumberSeparator() & num.ToString
-                            Loop Until bid.Has(newblockname) = False
+                            Loop Until sourceBlocks.Has(newblockname) = False
                             objbtr.Name = newblockname
                         Else
                             If mydoc Is Nothing Then db.Dispose() Else oldlock.Dispose()
@@ -435,17 +435,17 @@ Public Class Commons2
 
                     End If
                     Try
-                        btr1 = DestData.Insert(BlocksName, db, True)
-                        Dim btr9 As BlockTableRecord = TR1.GetObject(btr1, OpenMode.ForWrite)
-                        btr9.Units = db.Insunits
+                        blockId = DestData.Insert(BlocksName, db, True)
+                        Dim newBlock As BlockTableRecord = destTrans.GetObject(blockId, OpenMode.ForWrite)
+                        newBlock.Units = db.Insunits
                         If db.AnnotativeDwg Then
-                            btr9.Annotative = AnnotativeStates.True
-                        Else : btr9.Annotative = AnnotativeStates.False
+                            newBlock.Annotative = AnnotativeStates.True
+                        Else : newBlock.Annotative = AnnotativeStates.False
                         End If
                         Exit Try
                     Catch ex As Teigha.Runtime.Exception
                         ' The source database, or for a document only its lock, is released before
-                        ' the throw; TR1 is then disposed uncommitted.
+                        ' the throw; destTrans is then disposed uncommitted.
                         If mydoc Is Nothing Then db.Dispose() Else oldlock.Dispose()
                         Throw New Exception(LocalizedStrings.CannotInsertBlockError() & BlocksName)
                     End Try
@@ -458,13 +458,13 @@ Public Class Commons2
                 Else : oldlock.Dispose()
                 End If
 
-                If UpdateAllBlockReferences Then Commons2.UpdateAllBlockReferences(DestData, btr1)
+                If UpdateAllBlockReferences Then Commons2.UpdateAllBlockReferences(DestData, blockId)
             Else
-                btr1 = btb(BlocksName)
+                blockId = btb(BlocksName)
             End If
-            TR1.Commit()
+            destTrans.Commit()
         End Using
-        Return btr1
+        Return blockId
     End Function
 
     Public Shared Sub UpdateAllBlockReferences(ByVal Data As Database, BlockID As ObjectId)
