@@ -270,31 +270,27 @@ Public Class Commons2
 
     Public Shared Function ToWCS(ByVal po As Teigha.Geometry.Point3d) As Teigha.Geometry.Point3d
         ' The UCS matrix maps UCS to WCS; ToUCS uses its inverse.
-        Dim pp As Matrix3d = Commons1.ThisEditor.CurrentUserCoordinateSystem
-        Dim selectedpo2 As Teigha.Geometry.Point3d = po.TransformBy(pp)
-        Return selectedpo2
+        Dim ucs As Matrix3d = Commons1.ThisEditor.CurrentUserCoordinateSystem
+        Return po.TransformBy(ucs)
     End Function
 
     Public Shared Function ToUCS(ByVal po As Teigha.Geometry.Point3d) As Teigha.Geometry.Point3d
-        Dim pp As Matrix3d = Commons1.ThisEditor.CurrentUserCoordinateSystem
-        Dim selectedpo2 As Teigha.Geometry.Point3d = po.TransformBy(pp.Inverse)
-        Return selectedpo2
+        Dim ucs As Matrix3d = Commons1.ThisEditor.CurrentUserCoordinateSystem
+        Return po.TransformBy(ucs.Inverse)
     End Function
 
     Public Shared Function ToWCS(ByVal poList As List(Of Teigha.Geometry.Point3d)) As List(Of Teigha.Geometry.Point3d)
         Dim polistResult As New List(Of Point3d)
-        For Each po6 As Point3d In poList
-            po6 = ToWCS(po6)
-            polistResult.Add(po6)
+        For Each po As Point3d In poList
+            polistResult.Add(ToWCS(po))
         Next
         Return polistResult
     End Function
 
     Public Shared Function ToUCS(ByVal poList As List(Of Teigha.Geometry.Point3d)) As List(Of Teigha.Geometry.Point3d)
         Dim polistResult As New List(Of Point3d)
-        For Each po6 As Point3d In poList
-            po6 = ToUCS(po6)
-            polistResult.Add(po6)
+        For Each po As Point3d In poList
+            polistResult.Add(ToUCS(po))
         Next
         Return polistResult
     End Function
@@ -314,9 +310,9 @@ Public Class Commons2
 
             options.UseBasePoint = True
         End If
-        Dim PPR8 As Bricscad.EditorInput.PromptPointResult = Commons1.ThisEditor.GetPoint(options)
-        If PPR8.Status = Bricscad.EditorInput.PromptStatus.OK Then
-            Dim po As Teigha.Geometry.Point3d = PPR8.Value
+        Dim pointResult As Bricscad.EditorInput.PromptPointResult = Commons1.ThisEditor.GetPoint(options)
+        If pointResult.Status = Bricscad.EditorInput.PromptStatus.OK Then
+            Dim po As Teigha.Geometry.Point3d = pointResult.Value
             If toWCS Then po = Commons2.ToWCS(po)
             ' Flattening happens after the conversion, so Z is 0 in the returned system.
             If flatten Then po = New Teigha.Geometry.Point3d(po.X, po.Y, 0)
