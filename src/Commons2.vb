@@ -84,18 +84,18 @@ Public Class Commons2
             End If
 
             'Get If id
-            Dim dic1 As DBDictionary = TryCast(ToolTR.GetObject(miid, OpenMode.ForRead), DBDictionary)
+            Dim mainDic As DBDictionary = TryCast(ToolTR.GetObject(miid, OpenMode.ForRead), DBDictionary)
             Dim iid As ObjectId
             Try
-                iid = dic1.GetAt(LocalizedStrings.SheetSetRecordKey())
+                iid = mainDic.GetAt(LocalizedStrings.SheetSetRecordKey())
             Catch
             End Try
             If iid = ObjectId.Null Then
                 If Not setnewpath Is Nothing Then
-                    Dim plob As New Xrecord
-                    dic1.UpgradeOpen()
-                    iid = dic1.SetAt(LocalizedStrings.SheetSetRecordKey(), plob)
-                    ToolTR.AddNewlyCreatedDBObject(plob, True)
+                    Dim newRecord As New Xrecord
+                    mainDic.UpgradeOpen()
+                    iid = mainDic.SetAt(LocalizedStrings.SheetSetRecordKey(), newRecord)
+                    ToolTR.AddNewlyCreatedDBObject(newRecord, True)
                 Else
                     Return Nothing
                 End If
@@ -138,13 +138,13 @@ Public Class Commons2
         If Not _isActivated Then Return Nothing
         Dim aId As ObjectId
         For Each aId In mDwg.Blocks(OpenMode.ForRead)
-            Dim blotable As New AcadBlock(mDwg.Transaction.GetObject(aId, OpenMode.ForRead), mDwg)
+            Dim blockEntry As New AcadBlock(mDwg.Transaction.GetObject(aId, OpenMode.ForRead), mDwg)
             ' Both sides are uppercased, so the Like match ignores case; the filter below still
             ' gets bname unchanged.
-            If blotable.Block.Name.ToUpper Like bname.ToUpper Then
+            If blockEntry.Block.Name.ToUpper Like bname.ToUpper Then
                 ' The list is passed in and replaced, so names from earlier matching blocks carry
                 ' forward.
-                arlinkedunnamedblock = blotable.AllLinkedUnnamedBlocks(arlinkedunnamedblock)
+                arlinkedunnamedblock = blockEntry.AllLinkedUnnamedBlocks(arlinkedunnamedblock)
             End If
         Next
         'Build the filter for selecting only the block references..
@@ -507,7 +507,7 @@ Public Class Commons2
             ' The explode is tried in owner space first; the fallback explodes by hand and appends
             ' only visible pieces, and if both fail, both messages are joined in the thrown error.
             bref.ExplodeToOwnerSpace()
-        Catch exy As Exception
+        Catch ownerSpaceError As Exception
             Try
                 Dim ndbo As New DBObjectCollection
                 bref.Explode(ndbo)
@@ -518,8 +518,8 @@ Public Class Commons2
                         mDwg.Transaction.AddNewlyCreatedDBObject(obj, True)
                     End If
                 Next
-            Catch exx As Exception
-                Throw New Exception(LocalizedStrings.ExplodeError() & exy.Message & LocalizedStrings.MessageSeparator() & exx.Message)
+            Catch fallbackError As Exception
+                Throw New Exception(LocalizedStrings.ExplodeError() & ownerSpaceError.Message & LocalizedStrings.MessageSeparator() & fallbackError.Message)
             End Try
         End Try
 
@@ -532,9 +532,9 @@ Public Class Commons2
             If foundFirstEnt Then
                 Dim explodedentity As Entity = mDwg.Transaction.GetObject(entid, OpenMode.ForRead)
                 If explodedentity.Visible Then
-                    Dim ielem As Hatch = TryCast(explodedentity, Hatch)
-                    If Not ielem Is Nothing Then
-                        inneridcollection.Add(ielem.ObjectId)
+                    Dim innerHatch As Hatch = TryCast(explodedentity, Hatch)
+                    If Not innerHatch Is Nothing Then
+                        inneridcollection.Add(innerHatch.ObjectId)
                     End If
                 End If
 
@@ -545,8 +545,8 @@ Public Class Commons2
                         If iblockref Is Nothing Then
                             listexplode.Add(entid)
                         Else
-                            Dim x5 As New AcadBlockReference(iblockref, mDwg)
-                            Dim effName As String = x5.EffectiveName.ToUpper
+                            Dim innerReference As New AcadBlockReference(iblockref, mDwg)
+                            Dim effName As String = innerReference.EffectiveName.ToUpper
                             Dim explodeThis As Boolean = False
                             For Each wildcard As String In arwildcard
                                 If effName Like wildcard Then
@@ -576,8 +576,8 @@ Public Class Commons2
             ' A failed erase is ignored, and the exploded entities are still returned.
             bref.Erase()
         Catch : End Try
-        For Each iElem As BlockReference In listInnerblockref
-            Dim iInnerListExplode As List(Of ObjectId) = Commons2.ExplodeBlockToEntities(iElem, mDwg, wildcardfordeepX)
+        For Each innerBlockRef As BlockReference In listInnerblockref
+            Dim iInnerListExplode As List(Of ObjectId) = Commons2.ExplodeBlockToEntities(innerBlockRef, mDwg, wildcardfordeepX)
             listexplode.AddRange(iInnerListExplode)
         Next
         Return listexplode
