@@ -48,8 +48,7 @@ Public Class AcadBlock
         ' XData, and fall back to their own name if there is no XData, no matching handle, or the
         ' handle cannot be opened.
         If Me.Block.IsAnonymous Then ' for a dynamic block representation BlockTableRecord (anonynous), try to find the real parent block 
-            Dim myXData As ResultBuffer = Nothing
-            myXData = Me.Block.XData
+            Dim myXData As ResultBuffer = Me.Block.XData
             If myXData Is Nothing Then
                 Return Me.Block.Name
             Else
@@ -59,24 +58,24 @@ Public Class AcadBlock
                     ' the nearest preceding application name is one of the two names checked here.
                     Select Case rb.TypeCode
                         Case DxfCode.ExtendedDataRegAppName
-                            If rb.Value = LocalizedStrings.YourApp OrElse rb.Value = LocalizedStrings.YourAppZcolor Then
+                            If rb.Value = LocalizedStrings.BlockRepBlockTagApp OrElse rb.Value = LocalizedStrings.BlockRepEntityTagApp Then
                                 bCheck = True
                             Else
                                 bCheck = False
                             End If
                         Case DxfCode.ExtendedDataHandle
                             If bCheck Then
-                                Dim RealBlockObjeId As Handle
+                                Dim realBlockHandle As Handle
                                 ' The handle may be stored as a Handle or as text. Text is
                                 ' prefixed with HandlePrefix before it is parsed.
                                 If rb.Value.GetType Is GetType(Handle) Then
-                                    RealBlockObjeId = CType(rb.Value, Handle)
+                                    realBlockHandle = CType(rb.Value, Handle)
                                 Else
-                                    RealBlockObjeId = New Handle(LocalizedStrings.HandlePrefix & rb.Value)
+                                    realBlockHandle = New Handle(LocalizedStrings.HandlePrefix & rb.Value)
                                 End If
                                 Try
-                                    Dim OI As ObjectId = Commons2.Handent(RealBlockObjeId, Me._AcadDrawing)
-                                    Return CType(Me._acadTransaction.GetObject(OI, OpenMode.ForRead), BlockTableRecord).Name
+                                    Dim realBlockId As ObjectId = Commons2.Handent(realBlockHandle, Me._AcadDrawing)
+                                    Return CType(Me._acadTransaction.GetObject(realBlockId, OpenMode.ForRead), BlockTableRecord).Name
                                 Catch ex As Exception 'not most likely a dynamic block
                                     Exit For
                                 End Try

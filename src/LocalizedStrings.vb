@@ -22,8 +22,8 @@ Friend Module LocalizedStrings
     Friend ReadOnly Property HandlePrefix As String = "&H"
     Friend ReadOnly Property ANNOTATIONSCALES As String = "ACDB_ANNOTATIONSCALES"
     ''' <summary>The XData applications whose handle links an anonymous block to its dynamic parent.</summary>
-    Friend ReadOnly Property YourApp As String = "AcDbBlockRepBTag"
-    Friend ReadOnly Property YourAppZcolor As String = "AcDbBlockRepETag"
+    Friend ReadOnly Property BlockRepBlockTagApp As String = "AcDbBlockRepBTag"
+    Friend ReadOnly Property BlockRepEntityTagApp As String = "AcDbBlockRepETag"
     Friend ReadOnly Property NumberSeparator As String = "_"
     Friend ReadOnly Property PatternChar1 As String = "*"
     Friend ReadOnly Property PatternChar2 As String = "?"
