@@ -49,11 +49,11 @@ Public Class AcadBlockReference
     ''' </summary>
     ''' <param name="NoErase">If set to true the original block reference is not erased</param>
     Public Function [Explode](Optional NoErase As Boolean = False) As DBObjectCollection
-        Dim Lines As New DBObjectCollection
+        Dim explodedObjects As New DBObjectCollection
 
         ' Explode only fills the collection with new objects that are not yet in the database; the
         ' loop below appends each one to the current space and registers it with the transaction.
-        mBlockReference.Explode(Lines)
+        mBlockReference.Explode(explodedObjects)
 
         If NoErase = False Then
             ' Erasing needs write access, so the reference is upgraded first.
@@ -61,13 +61,11 @@ Public Class AcadBlockReference
             mBlockReference.Erase()
         End If
 
-        For Each Line As DBObject In Lines
-            Dim Ent As Entity
-            Ent = Line
-            mDrawing.CurSpace(OpenMode.ForRead).AppendEntity(Ent)
-            mDrawing.Transaction.AddNewlyCreatedDBObject(Line, True)
+        For Each explodedObject As DBObject In explodedObjects
+            mDrawing.CurSpace(OpenMode.ForRead).AppendEntity(explodedObject)
+            mDrawing.Transaction.AddNewlyCreatedDBObject(explodedObject, True)
         Next
-        Return Lines
+        Return explodedObjects
     End Function
 
     Public Sub TransformBy(matrix As Matrix3d)
@@ -163,9 +161,7 @@ Public Class AcadBlockReference
         If aList.Count = 0 Then
             Return Nothing
         End If
-        Dim id As ObjectId
-        id = aList(0)
-        GetAttString = CType(Me.Transaction.GetObject(id, OpenMode.ForRead), AttributeReference).TextString
+        GetAttString = CType(Me.Transaction.GetObject(aList(0), OpenMode.ForRead), AttributeReference).TextString
     End Function
 
     ''' <summary>
